@@ -114,7 +114,7 @@ Sub Main(ByVal strArgs() As String)
             If Not sPath.ToLower.Contains("windowsmobile") Then
                 sInstallBase = sPath
             Else
-                sInstallBase = Application.ExecutablePath
+                sInstallBase = Application.StartupPath
             End If
             ' For example "C:\Program Files\Microsoft Activesync\" + "\Windows\Start Menu" + " - "
             ' + "App" gives a folder named after both the device folder and the app.
