@@ -169,8 +169,8 @@ Sub Main(ByVal strArgs() As String)
 
 
         '// copy the file to the install dir
-        If sArgs.Contains("\") Then
-            sCalculatedCABFileName = sArgs.Substring(sArgs.LastIndexOf("\"c) + 1)
+        If sArgs.Contains(IO.Path.DirectorySeparatorChar) Then
+            sCalculatedCABFileName = sArgs.Substring(sArgs.LastIndexOf(IO.Path.DirectorySeparatorChar) + 1)
         Else
             sCalculatedCABFileName = sArgs
         End If
@@ -210,11 +210,11 @@ Sub Main(ByVal strArgs() As String)
 End Sub
 
 ''' <summary>
-''' True only when sCandidate, once ".." and "." are resolved, lies under sBase. The added backslash
+''' True only when sCandidate, once ".." and "." are resolved, lies under sBase. The added directory separator
 ''' stops "C:\AB" from matching base "C:\A".
 ''' </summary>
 Private Function IsInsideFolder(ByVal sBase As String, ByVal sCandidate As String) As Boolean
-    Dim sFullBase As String = IO.Path.GetFullPath(sBase).TrimEnd("\"c) & "\"
+    Dim sFullBase As String = IO.Path.GetFullPath(sBase).TrimEnd(IO.Path.DirectorySeparatorChar) & IO.Path.DirectorySeparatorChar
     Dim sFullCandidate As String = IO.Path.GetFullPath(sCandidate)
     Return sFullCandidate.StartsWith(sFullBase, StringComparison.OrdinalIgnoreCase)
 End Function
