@@ -97,14 +97,14 @@ Public Class CVASTests
         Return Directory.GetDirectories(Path.Combine(sTemp, "CABviaActiveSync"))
     End Function
 
-    Private Sub AssertInstalled(sFolder As String, sCab As String, oResult As (Code As Integer, Output As String))
+    Private Sub AssertInstalled(sFolder As String, sCab As String, sApp As String, oResult As (Code As Integer, Output As String))
         Dim sName As String = Path.GetFileName(sCab)
         Assert.Equal(0, oResult.Code)
         Assert.Equal(File.ReadAllBytes(sCab), File.ReadAllBytes(Path.Combine(sFolder, sName)))
-        Assert.Equal({"[CEAppManager]", "Version = 1.0", "Component = 1", "", "[1]", "Description = My App", "Uninstall = My App", "CabFiles = " & sName},
+        Assert.Equal({"[CEAppManager]", "Version = 1.0", "Component = 1", "", "[1]", "Description = " & sApp, "Uninstall = " & sApp, "CabFiles = " & sName},
                      File.ReadAllLines(Path.Combine(sFolder, sName.ToLower().Replace(".cab", ".ini"))))
         Assert.Empty(WorkFolders())
-        Assert.Contains("ceappmgr: would install My App from " & sName, oResult.Output)
+        Assert.Contains("ceappmgr: would install " & sApp & " from " & sName, oResult.Output)
     End Sub
 
     <Fact>
@@ -119,9 +119,9 @@ Public Class CVASTests
     Public Sub J2_AppCab_InstallsUnderTheDeviceFolderAndAgainOverAnEarlierCopy()
         Dim sCab As String = MakeCab("MyApp.CAB", "MYAPP.000", AppNameFile("\Windows\Start Menu"), "readme.txt", "hello")
         Dim sFolder As String = Path.Combine(sActiveSync, "Windows", "Start Menu - My App")
-        AssertInstalled(sFolder, sCab, RunProgram(False, sExe, sCab))
+        AssertInstalled(sFolder, sCab, "My App", RunProgram(False, sExe, sCab))
         File.WriteAllText(Path.Combine(sFolder, "MyApp.CAB"), "an earlier copy")
-        AssertInstalled(sFolder, sCab, RunProgram(False, sExe, sCab))
+        AssertInstalled(sFolder, sCab, "My App", RunProgram(False, sExe, sCab))
     End Sub
 
     <Fact>
@@ -129,11 +129,7 @@ Public Class CVASTests
         Dim sCab As String = MakeCab("xml.cab", "_setup.xml", SetupXml("<parm name=""AppName"" value=""Xml App""/>"), "readme.txt", "hello")
         oEnv("ProgramFiles(x86)") = Path.Combine(sDir, "pf86")
         PutCeAppMgr(Path.Combine(sDir, "pf86", "Microsoft Activesync"))
-        Dim oResult = RunProgram(False, sExe, sCab)
-        Assert.Equal(0, oResult.Code)
-        Dim sIni As String = Path.Combine(sDir, "pf86", "Microsoft Activesync", "Xml App", "xml.ini")
-        Assert.Contains("Description = Xml App", File.ReadAllLines(sIni))
-        Assert.Contains("ceappmgr: would install Xml App from xml.cab", oResult.Output)
+        AssertInstalled(Path.Combine(sDir, "pf86", "Microsoft Activesync", "Xml App"), sCab, "Xml App", RunProgram(False, sExe, sCab))
     End Sub
 
     <Fact>
@@ -147,11 +143,9 @@ Public Class CVASTests
         oEnv("windir") = Path.Combine(sDir, "win")
         PutCeAppMgr(Path.Combine(sDir, "win", "WindowsMobile"))
         Dim sCab As String = MakeCab("app.cab", "MYAPP.000", AppNameFile("\Windows\Start Menu"))
-        AssertInstalled(Path.Combine(sApp, "Windows", "Start Menu - My App"), sCab, RunProgram(False, Path.Combine(sApp, "CABviaActiveSync.exe"), sCab))
+        AssertInstalled(Path.Combine(sApp, "Windows", "Start Menu - My App"), sCab, "My App", RunProgram(False, Path.Combine(sApp, "CABviaActiveSync.exe"), sCab))
         sCab = MakeCab("xml.cab", "_setup.xml", SetupXml("<parm name=""AppName"" value=""Xml App""/>"))
-        Dim oResult = RunProgram(False, Path.Combine(sApp, "CABviaActiveSync.exe"), sCab)
-        Assert.True(File.Exists(Path.Combine(sDir, "win", "WindowsMobile", "Xml App", "xml.ini")))
-        Assert.Contains("ceappmgr: would install Xml App from xml.cab", oResult.Output)
+        AssertInstalled(Path.Combine(sDir, "win", "WindowsMobile", "Xml App"), sCab, "Xml App", RunProgram(False, Path.Combine(sApp, "CABviaActiveSync.exe"), sCab))
     End Sub
 
     <Fact>
@@ -186,6 +180,6 @@ Public Class CVASTests
         Directory.CreateDirectory(sSpaced)
         File.Move(sCab, Path.Combine(sSpaced, "app.cab"))
         sCab = Path.Combine(sSpaced, "app.cab")
-        AssertInstalled(Path.Combine(sActiveSync, "Windows", "Start Menu - My App"), sCab, RunProgram(False, sExe, Path.Combine(sDir, "my"), "cabs/app.cab"))
+        AssertInstalled(Path.Combine(sActiveSync, "Windows", "Start Menu - My App"), sCab, "My App", RunProgram(False, sExe, Path.Combine(sDir, "my"), "cabs/app.cab"))
     End Sub
 End Class
