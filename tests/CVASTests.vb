@@ -107,6 +107,12 @@ Public Class CVASTests
         Assert.Contains("ceappmgr: would install " & sApp & " from " & sName, oResult.Output)
     End Sub
 
+    ' The program shows its box, ends once OK is pressed, and installs nothing.
+    Private Sub AssertRefused(sCab As String)
+        Assert.Equal(0, RunProgram(True, sExe, sCab).Code)
+        Assert.Equal({"ceappmgr.exe"}, Directory.GetFileSystemEntries(sActiveSync).Select(AddressOf Path.GetFileName))
+    End Sub
+
     <Fact>
     Public Sub J1_NoArgument_EndsAtOnceAndMakesNothing()
         Dim oWatch As Stopwatch = Stopwatch.StartNew()
@@ -151,24 +157,22 @@ Public Class CVASTests
     <Fact>
     Public Sub J5_ProvisioningCab_ShowsTheBoxThenRemovesTheWorkFolder()
         Dim sCab As String = MakeCab("prov.cab", "_setup.xml", SetupXml("<parm name=""Other"" value=""x""/>"))
-        Assert.Equal(0, RunProgram(True, sExe, sCab).Code)
+        AssertRefused(sCab)
         Assert.Empty(WorkFolders())
-        Assert.Equal({"ceappmgr.exe"}, Directory.GetFileSystemEntries(sActiveSync).Select(AddressOf Path.GetFileName))
     End Sub
 
     <Fact>
     Public Sub J6_NothingToRead_ShowsTheBoxAndKeepsTheWorkFolder()
         Dim sCab As String = MakeCab("data.cab", "readme.txt", "hello")
-        Assert.Equal(0, RunProgram(True, sExe, sCab).Code)
+        AssertRefused(sCab)
         Assert.Single(WorkFolders())
-        Assert.Equal({"ceappmgr.exe"}, Directory.GetFileSystemEntries(sActiveSync).Select(AddressOf Path.GetFileName))
     End Sub
 
     <Fact>
     Public Sub J7_FolderThatClimbsOut_ShowsTheBoxAndMakesNoFolder()
         For Each sCab As String In {MakeCab("esc.cab", "ESC.000", AppNameFile("\..\..\Escape")),
                                     MakeCab("escxml.cab", "_setup.xml", SetupXml("<parm name=""AppName"" value=""..\..\Escape""/>"))}
-            RunProgram(True, sExe, sCab)
+            AssertRefused(sCab)
         Next
         Assert.Empty(Directory.GetDirectories(sDir, "*Escape*", SearchOption.AllDirectories))
     End Sub
