@@ -85,7 +85,7 @@ Sub Main(ByVal strArgs() As String)
             oFileStream.Close()
             ' The name starts at byte 100 and ends at the first zero byte; for example
             ' "App\0\0Dir\0" from byte 100 gives sTemp = "App".
-            For iFirstByte = 100 To bFileData.Length
+            For iFirstByte = 100 To bFileData.Length - 1
                 If bFileData(iFirstByte) = 0 Then
                     Exit For
                 End If
@@ -94,7 +94,7 @@ Sub Main(ByVal strArgs() As String)
 
             '// Try to figure out the destination directory as well.
             '// dest directories are stored at byte 100+strlen(filename)
-            For iSecondByte = (iFirstByte + 1) To bFileData.Length
+            For iSecondByte = (iFirstByte + 1) To bFileData.Length - 1
                 ' Leading zero bytes are skipped until some text is collected, and the next zero
                 ' ends it, so the same bytes give "Dir".
                 If bFileData(iSecondByte) = 0 And sCalculatedINIFileName <> "" Then
