@@ -88,7 +88,7 @@ Public Class CVASTests
     Private Function RunProgram(bBox As Boolean, sExePath As String, ParamArray aWords() As String) As (Code As Integer, Output As String)
         Dim oRun = Task.Run(Function() Start("mono", {sExePath}.Concat(aWords).ToArray(), oEnv))
         If bBox Then
-            Assert.Equal(0, Start("timeout", {"20", "xdotool", "search", "--sync", "--name", "^OK$", "windowfocus", "--sync", "key", "Return"}).Code)
+            Assert.Equal(0, Start("timeout", {"20", "xdotool", "search", "--sync", "--onlyvisible", "--name", "^OK$", "windowfocus", "--sync", "key", "Return"}).Code)
         End If
         Return oRun.Result
     End Function
