@@ -7,7 +7,6 @@ Sub Main(ByVal strArgs() As String)
 
     Try
 
-        Dim oMessageBox As Windows.Forms.MessageBox
         Dim sCAB As String
         Dim sArgs As String
         Dim sPath As String
