@@ -10,7 +10,7 @@ Sub Main(ByVal strArgs() As String)
         Dim sCAB As String
         Dim sArgs As String
         Dim sPath As String
-        Dim sTemp As String
+        Dim sAppName As String
         Dim sCalculatedInstallPath As String
         Dim sCalculatedCABFileName As String
         Dim sCalculatedINIFileName As String
@@ -41,7 +41,7 @@ Sub Main(ByVal strArgs() As String)
             sPath = Environment.GetEnvironmentVariable("windir") & "\WindowsMobile\"
         End If
 
-        sTemp = ""
+        sAppName = ""
         sCalculatedINIFileName = ""
 
 
@@ -83,12 +83,12 @@ Sub Main(ByVal strArgs() As String)
             oFileStream.Read(bFileData, 0, CInt(oFileStream.Length))
             oFileStream.Close()
             ' The name starts at byte 100 and ends at the first zero byte; for example
-            ' "App\0\0Dir\0" from byte 100 gives sTemp = "App".
+            ' "App\0\0Dir\0" from byte 100 gives sAppName = "App".
             For iFirstByte = 100 To bFileData.Length - 1
                 If bFileData(iFirstByte) = 0 Then
                     Exit For
                 End If
-                sTemp = sTemp & Chr(bFileData(iFirstByte))
+                sAppName = sAppName & Chr(bFileData(iFirstByte))
             Next
 
             '// Try to figure out the destination directory as well.
@@ -117,7 +117,7 @@ Sub Main(ByVal strArgs() As String)
             End If
             ' For example "C:\Program Files\Microsoft Activesync\" + "\Windows\Start Menu" + " - "
             ' + "App" gives a folder named after both the device folder and the app.
-            sCalculatedInstallPath = sInstallBase & sCalculatedINIFileName & " - " & sTemp
+            sCalculatedInstallPath = sInstallBase & sCalculatedINIFileName & " - " & sAppName
 
             ' The parts come from the CAB, so ".." could climb out of the base; the folder is
             ' created only after this check.
@@ -145,7 +145,7 @@ Sub Main(ByVal strArgs() As String)
                 Try
 
                     ' A missing node or attribute throws here and leads to the message below.
-                    sTemp = oDocument.SelectSingleNode("/wap-provisioningdoc/characteristic[@type='Install']/parm[@name='AppName']").Attributes.GetNamedItem("value").InnerText
+                    sAppName = oDocument.SelectSingleNode("/wap-provisioningdoc/characteristic[@type='Install']/parm[@name='AppName']").Attributes.GetNamedItem("value").InnerText
 
                 Catch ex As Exception
 
@@ -158,7 +158,7 @@ Sub Main(ByVal strArgs() As String)
                 End Try
 
                 '// make the dir
-                sCalculatedInstallPath = sPath & sTemp
+                sCalculatedInstallPath = sPath & sAppName
                 If Not IsInsideFolder(sPath, sCalculatedInstallPath) Then
                     Throw New Exception("The install folder named in the CAB lies outside of " & sPath)
                 End If
@@ -186,8 +186,8 @@ Sub Main(ByVal strArgs() As String)
         oStreamWriter.WriteLine()
         oStreamWriter.WriteLine("[1]")
         '// the passed filename or the friendly name?
-        oStreamWriter.WriteLine("Description = " & sTemp)
-        oStreamWriter.WriteLine("Uninstall = " & sTemp)
+        oStreamWriter.WriteLine("Description = " & sAppName)
+        oStreamWriter.WriteLine("Uninstall = " & sAppName)
         ' Only the file name is written, so the CAB must sit next to the INI.
         oStreamWriter.WriteLine("CabFiles = " & sCalculatedCABFileName)
         oStreamWriter.Close()
