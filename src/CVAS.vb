@@ -13,7 +13,7 @@ Sub Main(ByVal strArgs() As String)
         Dim sAppName As String
         Dim sCalculatedInstallPath As String
         Dim sCalculatedCABFileName As String
-        Dim sCalculatedINIFileName As String
+        Dim sDeviceFolder As String
         Dim oStreamWriter As System.IO.StreamWriter
         Dim iRandomNumber As Integer
 
@@ -42,7 +42,7 @@ Sub Main(ByVal strArgs() As String)
         End If
 
         sAppName = ""
-        sCalculatedINIFileName = ""
+        sDeviceFolder = ""
 
 
         '// Create our temp directory somewhere in User Temp dir
@@ -96,15 +96,15 @@ Sub Main(ByVal strArgs() As String)
             For iSecondByte = (iFirstByte + 1) To bFileData.Length - 1
                 ' Leading zero bytes are skipped until some text is collected, and the next zero
                 ' ends it, so the same bytes give "Dir".
-                If bFileData(iSecondByte) = 0 And sCalculatedINIFileName <> "" Then
+                If bFileData(iSecondByte) = 0 And sDeviceFolder <> "" Then
                     Exit For
                 End If
                 If bFileData(iSecondByte) <> 0 Then
-                    sCalculatedINIFileName = sCalculatedINIFileName & Chr(bFileData(iSecondByte))
+                    sDeviceFolder = sDeviceFolder & Chr(bFileData(iSecondByte))
                 End If
             Next
 
-            '// sCalculatedINIFileName is actually something like \Windows\Start Menu\Programs\mediumappname.  as far
+            '// sDeviceFolder is something like \Windows\Start Menu\Programs\mediumappname.  as far
             '// as CeAppMgr is concerned, directories are per-cab file in the same dir as the INI file.  meaning that the calculated install path
             '// needs to be relative to the INI file location, not absolute on the device.  that info is in the medium app name, luckily.
 
@@ -117,7 +117,7 @@ Sub Main(ByVal strArgs() As String)
             End If
             ' For example "C:\Program Files\Microsoft Activesync\" + "\Windows\Start Menu" + " - "
             ' + "App" gives a folder named after both the device folder and the app.
-            sCalculatedInstallPath = sInstallBase & sCalculatedINIFileName & " - " & sAppName
+            sCalculatedInstallPath = sInstallBase & sDeviceFolder & " - " & sAppName
 
             ' The parts come from the CAB, so ".." could climb out of the base; the folder is
             ' created only after this check.
