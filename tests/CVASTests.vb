@@ -114,7 +114,7 @@ Public Class CVASTests
     End Sub
 
     <Fact>
-    Public Sub J1_NoArgument_EndsAtOnceAndMakesNothing()
+    Public Sub NoArgument_EndsAtOnceAndMakesNothing()
         Dim oWatch As Stopwatch = Stopwatch.StartNew()
         Assert.Equal(0, RunProgram(False, sExe).Code)
         Assert.True(oWatch.Elapsed.TotalSeconds < 10)
@@ -122,7 +122,7 @@ Public Class CVASTests
     End Sub
 
     <Fact>
-    Public Sub J2_AppCab_InstallsUnderTheDeviceFolderAndAgainOverAnEarlierCopy()
+    Public Sub AppCab_InstallsUnderTheDeviceFolderAndAgainOverAnEarlierCopy()
         Dim sCab As String = MakeCab("MyApp.CAB", "MYAPP.000", AppNameFile("\Windows\Start Menu"), "readme.txt", "hello")
         Dim sFolder As String = Path.Combine(sActiveSync, "Windows", "Start Menu - My App")
         AssertInstalled(sFolder, sCab, "My App", RunProgram(False, sExe, sCab))
@@ -131,7 +131,7 @@ Public Class CVASTests
     End Sub
 
     <Fact>
-    Public Sub J3_SetupXml_InstallsUnderTheAppNameInProgramFilesX86()
+    Public Sub SetupXml_InstallsUnderTheAppNameInProgramFilesX86()
         Dim sCab As String = MakeCab("xml.cab", "_setup.xml", SetupXml("<parm name=""AppName"" value=""Xml App""/>"), "readme.txt", "hello")
         oEnv("ProgramFiles(x86)") = Path.Combine(sDir, "pf86")
         PutCeAppMgr(Path.Combine(sDir, "pf86", "Microsoft Activesync"))
@@ -139,7 +139,7 @@ Public Class CVASTests
     End Sub
 
     <Fact>
-    Public Sub J4_DeviceCenter_StartsItsCeAppMgrAndInstallsBesideTheProgramOrInWindowsMobile()
+    Public Sub DeviceCenter_StartsItsCeAppMgrAndInstallsBesideTheProgramOrInWindowsMobile()
         Dim sApp As String = Path.Combine(sDir, "app")
         Directory.CreateDirectory(sApp)
         For Each sFile As String In {"CABviaActiveSync.exe", "CABviaActiveSync.exe.config"}
@@ -155,21 +155,21 @@ Public Class CVASTests
     End Sub
 
     <Fact>
-    Public Sub J5_ProvisioningCab_ShowsTheBoxThenRemovesTheWorkFolder()
+    Public Sub ProvisioningCab_ShowsTheBoxThenRemovesTheWorkFolder()
         Dim sCab As String = MakeCab("prov.cab", "_setup.xml", SetupXml("<parm name=""Other"" value=""x""/>"))
         AssertRefused(sCab)
         Assert.Empty(WorkFolders())
     End Sub
 
     <Fact>
-    Public Sub J6_NothingToRead_ShowsTheBoxAndKeepsTheWorkFolder()
+    Public Sub NothingToRead_ShowsTheBoxAndKeepsTheWorkFolder()
         Dim sCab As String = MakeCab("data.cab", "readme.txt", "hello")
         AssertRefused(sCab)
         Assert.Single(WorkFolders())
     End Sub
 
     <Fact>
-    Public Sub J7_FolderThatClimbsOut_ShowsTheBoxAndMakesNoFolder()
+    Public Sub FolderThatClimbsOut_ShowsTheBoxAndMakesNoFolder()
         For Each sCab As String In {MakeCab("esc.cab", "ESC.000", AppNameFile("\..\..\Escape")),
                                     MakeCab("escxml.cab", "_setup.xml", SetupXml("<parm name=""AppName"" value=""..\..\Escape""/>"))}
             AssertRefused(sCab)
